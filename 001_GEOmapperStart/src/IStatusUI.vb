@@ -1,0 +1,16 @@
+Imports System.Windows
+
+Public Interface IStatusUI
+    ReadOnly Property IsVisible As Boolean
+    Sub PushStatus(status As String)
+    Sub Close()
+
+    Function ShowMessagebox(themplate As MessageBoxContent) As MessageBoxResult
+End Interface
+
+Public Structure MessageBoxContent
+    Public Message As String
+    Public Title As String
+    Public Buttons As MessageBoxButton
+    Public Image As MessageBoxImage
+End Structure
