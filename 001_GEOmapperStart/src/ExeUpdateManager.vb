@@ -151,7 +151,7 @@ Public Class ExeUpdateManager
         Funktionen.FileSystem.createUpdateNote(properties.LetztesEXEUpdatePath)
         Dim gs As Process = New Process
         gs.StartInfo.FileName = bestandsDatei
-        gs.StartInfo.Arguments = Funktionen.GetCommandLineBereinigt(Funktionen.GetCommandLine) & "-DeleteUpdate"
+        gs.StartInfo.Arguments = Funktionen.GetCommandLineBereinigt(Funktionen.GetCommandLine) & " -DeleteUpdate"
         gs.Start()
         Me.restartMode = eRestartMode.Default
     End Sub

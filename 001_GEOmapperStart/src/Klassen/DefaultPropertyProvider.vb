@@ -77,7 +77,7 @@ Namespace Klassen
         ''' beinhaltet den Pfad zu renririx_konfiguration.xml
         ''' </summary>
         ''' <value>%ApplicationData%\renriRix\GeoProject\renririx_konfiguration.xml</value>
-        Public ReadOnly Property RenriRixKonfiguration As String Implements IPropertyProvider.RenriRixKonfiguration
+        Public ReadOnly Property RenriRixKonfiguration As String Implements IPropertyProvider.RMdataKonfiguration
             Get
                 ' Lies in the per-user roaming folder, so each Windows user has a separate file.
                 Return IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "renriRix", "GeoProject", "renririx_konfiguration.xml")

@@ -261,6 +261,39 @@ Namespace Sync
             End Try
         End Function
 
+        Private Const SicherungsZeitformat As String = "yyyy-MM-dd_HH-mm-ss"
+
+        ''' <summary>
+        ''' Löscht die Sicherungsordner unter backupParentDir, die älter als days Tage sind, und gibt
+        ''' den Ordner für die Sicherungen dieses Abgleichs zurück (nach der Zeit benannt).
+        ''' </summary>
+        Protected Shared Function SicherungsordnerErmitteln(backupParentDir As String, days As Integer) As String
+            If Directory.Exists(backupParentDir) Then
+                For Each ordner In Directory.GetDirectories(backupParentDir)
+                    Dim zeit As DateTime
+                    If DateTime.TryParseExact(Path.GetFileName(ordner), SicherungsZeitformat, Globalization.CultureInfo.InvariantCulture, Globalization.DateTimeStyles.None, zeit) AndAlso
+                       zeit < Now.AddDays(-days) Then
+                        Directory.Delete(ordner, True)
+                    End If
+                Next
+            End If
+            Return Path.Combine(backupParentDir, Now.ToString(SicherungsZeitformat))
+        End Function
+
+        ''' <summary>
+        ''' Kopiert source nach target, wenn target fehlt oder älter ist. Ein target, das
+        ''' überschrieben wird, wird vorher nach backupFile gesichert.
+        ''' </summary>
+        Protected Sub KopiereWennNeuer(source As String, target As String, backupFile As String)
+            If Not File.Exists(source) Then Return
+            If File.Exists(target) Then
+                If File.GetLastWriteTimeUtc(target) >= File.GetLastWriteTimeUtc(source) Then Return
+                Funktionen.FileSystem.Copy(target, backupFile, True)
+            End If
+            logger.Debug("Kopiere {0} nach {1}", source, target)
+            Funktionen.FileSystem.Copy(source, target, True)
+        End Sub
+
         Private Async Function DummyEintragErstellen() As Task
             logger.TraceStart("DummyEintragErstellen")
             ' A brand-new file starts with a free section listing DUMMY. An existing file is left
