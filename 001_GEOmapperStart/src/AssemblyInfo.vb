@@ -15,6 +15,7 @@ Imports System.Runtime.InteropServices
 <Assembly: AssemblyTrademark("")> 
 
 <Assembly: ComVisible(False)>
+<Assembly: Runtime.CompilerServices.InternalsVisibleTo("Tests")>
 
 'Das folgende GUID bestimmt die ID der Typlibrary, wenn dieses Projekt für COM verfügbar gemacht wird
 <Assembly: Guid("e0a26be5-2af1-40bc-8dfa-8f315d64f321")> 

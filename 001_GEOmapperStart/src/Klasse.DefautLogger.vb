@@ -18,8 +18,8 @@ Public Class DefaultLogger
         Log.Logger = New Serilog.LoggerConfiguration() _
             .WriteTo.Async(Sub(c) c.File(New Serilog.Formatting.Compact.CompactJsonFormatter(), IO.Path.Combine(logDirectoryPath, "Protokoll.json"), Serilog.Events.LogEventLevel.Verbose, 1073741824, Nothing, False, True, Nothing, RollingInterval.Infinite, False, 90)) _
             .MinimumLevel.Verbose() _
-            .CreateLogger() _
-            .ForContext("ProcessId", Process.GetCurrentProcess().Id.ToString())
+            .Enrich.WithProperty("ProcessId", Process.GetCurrentProcess().Id.ToString()) _
+            .CreateLogger()
 
         trace = System.IO.File.Exists("TRACE")
     End Sub

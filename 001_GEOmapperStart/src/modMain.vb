@@ -45,19 +45,18 @@ Module modMain
       properties.StatusAnzeige.PushStatus("Starte GEOmapper-Start")
       MainAsync(properties, logger).GetAwaiter().GetResult()
 
-      StatusApp.Dispatcher.Invoke(Sub() StatusApp.Shutdown())
+      System.Windows.Application.Current.Dispatcher.Invoke(Sub() System.Windows.Application.Current.Shutdown())
     End If
 
 
   End Sub
 
-  Private StatusApp As System.Windows.Application
   ''' <summary>
   ''' Startet in einem separaten Thread die WPF-Statusanzeige. Muss in eigenem Thread unabhängig von MainAsync() gestartet werden, damit Statusanzeige in keinem Fall gesperrt wird.
   ''' </summary>
   ''' <param name="uiThreadInit"></param>
   Private Sub StartStatusAnzeige(uiThreadInit As TaskCompletionSource(Of Boolean))
-    StatusApp = New System.Windows.Application
+    Dim StatusApp As New System.Windows.Application
     Dim statusfenster As New frmWpfProzessStatus(properties, logger)
     properties.StatusAnzeige = statusfenster
     uiThreadInit.SetResult(True)
