@@ -4,18 +4,12 @@ Namespace IXRITRA.Dateisystem
 
     ''' <summary>
     ''' Überwacht sourceDir und kopiert jede neue oder geänderte Datei, die zum Filter passt, nach
-    ''' targetDir. Zwei Proxies, gegeneinander gestartet, tauschen Dateien in beide Richtungen aus;
-    ''' die Änderungen, die die Kopien des Gegenstücks auslösen, werden übergangen.
+    ''' targetDir. Zwei Proxies, gegeneinander gestartet, tauschen Dateien in beide Richtungen aus.
     ''' </summary>
     Public Class DateisystemProxy
 
         Private ReadOnly targetDir As String
         Private ReadOnly watcher As FileSystemWatcher
-        Private counterpart As DateisystemProxy
-        ''' <summary>
-        ''' Dateiname und Änderungszeit der Kopien, die das Gegenstück hierher gelegt hat.
-        ''' </summary>
-        Private ReadOnly kopienDesGegenstücks As New Dictionary(Of String, DateTime)(StringComparer.OrdinalIgnoreCase)
 
         Public Sub New(sourceDir As String, targetDir As String, filter As String)
             Me.targetDir = targetDir
@@ -25,8 +19,11 @@ Namespace IXRITRA.Dateisystem
             AddHandler watcher.Renamed, AddressOf Geändert
         End Sub
 
+        ''' <summary>
+        ''' Beginnt die Überwachung. Die Kopien des Gegenstücks (counterpart) behalten ihre
+        ''' Änderungszeit und sind daher nicht neuer als ihr Original: sie werden nicht zurückkopiert.
+        ''' </summary>
         Public Sub Start(counterpart As DateisystemProxy)
-            Me.counterpart = counterpart
             watcher.EnableRaisingEvents = True
         End Sub
 
@@ -34,23 +31,14 @@ Namespace IXRITRA.Dateisystem
             watcher.EnableRaisingEvents = False
         End Sub
 
-        Private Sub KopieAngekündigt(name As String, zeit As DateTime)
-            SyncLock kopienDesGegenstücks
-                kopienDesGegenstücks(name) = zeit
-            End SyncLock
-        End Sub
-
         Private Sub Geändert(sender As Object, e As FileSystemEventArgs)
+            Dim ziel = Path.Combine(targetDir, Path.GetFileName(e.FullPath))
             Try
-                If Not File.Exists(e.FullPath) Then Return
-                Dim zeit = File.GetLastWriteTimeUtc(e.FullPath)
-                SyncLock kopienDesGegenstücks
-                    Dim kopiezeit As DateTime
-                    If kopienDesGegenstücks.TryGetValue(e.Name, kopiezeit) AndAlso kopiezeit = zeit Then Return
+                SyncLock watcher
+                    If Not File.Exists(e.FullPath) OrElse
+                       (File.Exists(ziel) AndAlso File.GetLastWriteTimeUtc(ziel) >= File.GetLastWriteTimeUtc(e.FullPath)) Then Return
+                    File.Copy(e.FullPath, ziel, True)
                 End SyncLock
-                ' File.Copy behält die Änderungszeit, daran erkennt das Gegenstück die Kopie.
-                counterpart?.KopieAngekündigt(e.Name, zeit)
-                File.Copy(e.FullPath, Path.Combine(targetDir, e.Name), True)
             Catch ex As IOException
                 ' Die Datei wird noch geschrieben; das nächste Changed-Ereignis kopiert sie.
             End Try
