@@ -10,12 +10,10 @@ Public Class frmWpfProzessStatus
     Inherits Window
     Implements IStatusUI
 
-    Private properties As IPropertyProvider
     Private logger As ILogger
     Private statusText As New TextBlock With {.Margin = New Thickness(20), .TextWrapping = TextWrapping.Wrap}
 
     Public Sub New(properties As IPropertyProvider, logger As ILogger)
-        Me.properties = properties
         Me.logger = logger
         Title = "GEOmapper Start"
         Width = 420
