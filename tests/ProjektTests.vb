@@ -39,7 +39,8 @@ Public Class ProjektTests
         File.WriteAllText(Path.Combine(lokal, "b.xml"), "lokal")
         File.WriteAllText(Path.Combine(lokal, "c.txt"), "bleibt lokal")
         Assert.True(Await Warte(Function() Inhalt(Path.Combine(lokal, "a.xml")) = "aus dem Netz" AndAlso Inhalt(Path.Combine(netz, "b.xml")) = "lokal"))
-        File.WriteAllText(Path.Combine(lokal, "a.xml"), "geändert")
+        ' Während der Proxy die Datei kopiert, kann sie nicht geschrieben werden.
+        Assert.True(Await Warte(Function() Schreibe(Path.Combine(lokal, "a.xml"), "geändert")))
         Assert.True(Await Warte(Function() Inhalt(Path.Combine(netz, "a.xml")) = "geändert"))
         Assert.False(File.Exists(Path.Combine(netz, "c.txt")))
 

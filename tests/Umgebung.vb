@@ -47,6 +47,15 @@ Module Umgebung
         Return bedingung()
     End Function
 
+    Public Function Schreibe(datei As String, text As String) As Boolean
+        Try
+            File.WriteAllText(datei, text)
+            Return True
+        Catch ex As IOException
+            Return False
+        End Try
+    End Function
+
     Public Function Inhalt(datei As String) As String
         Try
             Return File.ReadAllText(datei)

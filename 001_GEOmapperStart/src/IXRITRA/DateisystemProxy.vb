@@ -10,6 +10,7 @@ Namespace IXRITRA.Dateisystem
 
         Private ReadOnly targetDir As String
         Private ReadOnly watcher As FileSystemWatcher
+        Private sperre As New Object
 
         Public Sub New(sourceDir As String, targetDir As String, filter As String)
             Me.targetDir = targetDir
@@ -20,10 +21,12 @@ Namespace IXRITRA.Dateisystem
         End Sub
 
         ''' <summary>
-        ''' Beginnt die Überwachung. Die Kopien des Gegenstücks (counterpart) behalten ihre
-        ''' Änderungszeit und sind daher nicht neuer als ihr Original: sie werden nicht zurückkopiert.
+        ''' Beginnt die Überwachung. Beide kopieren unter derselben Sperre, und eine Kopie behält die
+        ''' Änderungszeit ihres Originals: die Kopien des Gegenstücks (counterpart) sind daher nie
+        ''' neuer als das Original und werden nicht zurückkopiert.
         ''' </summary>
         Public Sub Start(counterpart As DateisystemProxy)
+            sperre = counterpart.sperre
             watcher.EnableRaisingEvents = True
         End Sub
 
@@ -33,15 +36,20 @@ Namespace IXRITRA.Dateisystem
 
         Private Sub Geändert(sender As Object, e As FileSystemEventArgs)
             Dim ziel = Path.Combine(targetDir, Path.GetFileName(e.FullPath))
-            Try
-                SyncLock watcher
-                    If Not File.Exists(e.FullPath) OrElse
-                       (File.Exists(ziel) AndAlso File.GetLastWriteTimeUtc(ziel) >= File.GetLastWriteTimeUtc(e.FullPath)) Then Return
-                    File.Copy(e.FullPath, ziel, True)
-                End SyncLock
-            Catch ex As IOException
-                ' Die Datei wird noch geschrieben; das nächste Changed-Ereignis kopiert sie.
-            End Try
+            ' Solange die Datei noch geschrieben wird, schlägt das Kopieren fehl: dann wird es nach
+            ' einer Pause wiederholt, bis zu fünf Sekunden lang.
+            For versuch = 1 To 20
+                Try
+                    SyncLock sperre
+                        If Not File.Exists(e.FullPath) OrElse
+                           (File.Exists(ziel) AndAlso File.GetLastWriteTimeUtc(ziel) >= File.GetLastWriteTimeUtc(e.FullPath)) Then Return
+                        File.Copy(e.FullPath, ziel, True)
+                    End SyncLock
+                    Return
+                Catch ex As IOException
+                    Threading.Thread.Sleep(250)
+                End Try
+            Next
         End Sub
 
     End Class
