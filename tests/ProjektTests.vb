@@ -10,7 +10,7 @@ Public Class ProjektTests
 
         Dim rmLock As New RMlock(geodb3, Logger)
         Assert.False(rmLock.IsLocked())
-        File.WriteAllText(Path.Combine(netz, "Projekt.lock"), "MEIER" & vbCrLf & "16.12.2026 08:00")
+        File.WriteAllText(Path.Combine(netz, "Projekt.rmLOCK"), "MEIER" & vbCrLf & "16.12.2026 08:00")
         Assert.True(rmLock.IsLocked())
         Dim info = rmLock.GetLockInfo()
         Assert.Equal({"Projekt.geodb3", "MEIER", "16.12.2026 08:00"}, {info.dateiName, info.benutzerName, info.geöffnetSeit})

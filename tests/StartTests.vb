@@ -23,6 +23,18 @@ Public Class StartTests
         Assert.True(properties.GEOmapperWurdeGestartet)
         Assert.Equal(String.Join(" ", Environment.GetCommandLineArgs().Skip(1)), File.ReadAllText(Path.Combine(programm, "GeoMapper.log")).Trim)
         Assert.True(File.Exists(Path.Combine(programm, "GEOLAW-Splash.jpg")))
+
+        ' Ein GEOmapper, der nicht startet, meldet seinen Fehler, statt zu hängen.
+        Dim fehlt As New GEOmapperObserver(New TestProperties(root), Logger)
+        fehlt.StartInfo.FileName = Path.Combine(programm, "Fehlt.exe")
+        fehlt.StartInfo.UseShellExecute = False
+        Dim start = fehlt.Start()
+        Assert.True(Await Warte(Function() start.IsCompleted))
+        Assert.True(start.IsFaulted)
+        Assert.True(fehlt.WaitForDone().IsCompleted)
+
+        ' Nicht eingebettete Assemblies sucht die Laufzeit selbst.
+        Assert.Throws(Of FileNotFoundException)(Function() Reflection.Assembly.Load("Fehlt, Version=1.0.0.0, Culture=neutral, PublicKeyToken=null"))
     End Function
 
     <Fact>

@@ -42,6 +42,18 @@ Public Class SyncTests
         Dim später = Await WMSDiensteV2Sync.InitAsync(p, Logger)
         Assert.False(später.WMSDiensteV2SyncManager.HadNoGroupOnInit)
         Assert.Equal(Path.Combine(sync.OnlineRootWMSDiensteV2Dir, "TESTER", "ServiceConnections.xml"), später.WMSDiensteV2SyncManager.CurrentGroup.OnlineTarget)
+
+        ' Bleibt die INI in Benutzung, wird der Abgleich abgeschaltet, statt endlos neu zu laden.
+        Dim ini = Path.Combine(p.RootDir, "Favoriten", FavouritesSync.FavouritesINIFilename)
+        Directory.CreateDirectory(Path.GetDirectoryName(ini))
+        File.WriteAllLines(ini, {"[Nicht gruppiert]", "Benutzernamen = DUMMY"})
+        Dim favoriten As Task(Of FavouritesSync)
+        Using New FileStream(ini, FileMode.Open, FileAccess.Read, FileShare.Read)
+            favoriten = FavouritesSync.InitAsync(p, Logger)
+            Assert.True(Await Warte(Function() favoriten.IsCompleted))
+        End Using
+        Assert.False(favoriten.Result.FavouritesSyncManager.isEnabled)
+        Await favoriten.Result.UploadFavouritesAsync()
     End Function
 
     <Fact>

@@ -39,6 +39,9 @@ Public Class UpdateTests
         Dim namen = Function() Funktionen.UpdateCheck.KonfigsThatNeedUpdates(p).Select(Function(k) k.konfigName).OrderBy(Function(n) n).ToArray()
 
         Assert.Equal({"Ver_A_md", "Ver_B_md", "Ver_C_md"}, namen())
+        Dim mitVersion = Path.Combine(p.TempPath, "Ver_D_v6.0.9057_md.exe")
+        File.Copy(ImTestordner("GeoMapper.exe"), mitVersion)
+        Assert.Equal("md", gsGEOmapperKonfig.ParseFromKonfig(mitVersion, p).konfigurationRemote.typ)
         File.WriteAllText(Path.Combine(p.LocalConfig, "Ver_B_md_6.0.1.0"), "")
         File.WriteAllText(Path.Combine(p.LocalConfig, "Ver_C_md_6.0.9057.0"), "")
         Assert.Equal({"Ver_A_md", "Ver_B_md"}, namen())
@@ -115,17 +118,20 @@ Public Class UpdateTests
 
     <Fact>
     Public Sub SetupWirdImVerteilerEntpackt()
-        Dim root = NeuerOrdner()
-        File.Copy(ImTestordner("GeoMapperSetup.exe"), Path.Combine(root, "GeoMapperSetup.exe"))
-        Directory.SetCurrentDirectory(root)
+        ' Der Verteiler ist der Ordner von GEOmapper Start.exe (mit GeoMapperSetup.exe), nicht das Arbeitsverzeichnis.
+        Directory.SetCurrentDirectory(NeuerOrdner())
         Dim properties As New DefaultPropertyProvider(Logger)
         Assert.False(properties.IstVerteiler)
 
-        Funktionen.Routinen.GEOMapperSetupExeEntpackenFallsVorhanden(properties, Logger)
+        Try
+            Funktionen.Routinen.GEOMapperSetupExeEntpackenFallsVorhanden(properties, Logger)
 
-        Assert.True(properties.IstVerteiler)
-        Assert.Equal("Ver_GeoMapper_msi_6.1.0.0", Path.GetFileName(properties.msiVerPath))
-        Assert.True(File.Exists(Path.Combine(root, "SupportFiles", "GeoMapper32Setup.msi")))
+            Assert.True(properties.IstVerteiler)
+            Assert.Equal("Ver_GeoMapper_msi_6.1.0.0", Path.GetFileName(properties.msiVerPath))
+            Assert.True(File.Exists(ImTestordner("SupportFiles/GeoMapper32Setup.msi")))
+        Finally
+            If Directory.Exists(ImTestordner("SupportFiles")) Then Directory.Delete(ImTestordner("SupportFiles"), True)
+        End Try
     End Sub
 
     <Fact>

@@ -48,14 +48,20 @@ Public Class GEOmapperObserver
             logger.StoppUhrStoppen("Kompletter Start")
             logger.Debug(Environment.NewLine & ">>> GEOmapper gestartet")
 
-            ' Process.Start runs on a pool thread, and its result comes back through tcs.
+            ' Process.Start runs on a pool thread, and its result or its exception comes back
+            ' through tcs. A process that never started never exits, so WaitForDone is released.
             Task.Run(
                 Sub()
-                    Dim erfolgreich As Boolean = False
-                    erfolgreich = DirectCast(Me, Process).Start()
-                    logger.Debug("Start erfolgreich: {0}", erfolgreich)
-                    properties.GEOmapperWurdeGestartet = erfolgreich
-                    tcs.SetResult(erfolgreich)
+                    Try
+                        Dim erfolgreich As Boolean = False
+                        erfolgreich = DirectCast(Me, Process).Start()
+                        logger.Debug("Start erfolgreich: {0}", erfolgreich)
+                        properties.GEOmapperWurdeGestartet = erfolgreich
+                        tcs.SetResult(erfolgreich)
+                    Catch ex As Exception
+                        WaitForGEOmapperClose.SetResult(True)
+                        tcs.SetException(ex)
+                    End Try
                 End Sub
             )
 

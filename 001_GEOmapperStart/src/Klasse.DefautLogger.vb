@@ -53,11 +53,11 @@ Public Class DefaultLogger
     End Sub
 
     Sub [Error](er As Exception, message As Object) Implements ILogger.Error
-        Log.Error(er.ToString)
+        Log.Error(er, CStr(message))
     End Sub
 
     Sub [Error](er As Exception, message As Object, ParamArray args() As Object) Implements ILogger.Error
-        Log.Error(er.ToString)
+        Log.Error(er, String.Format(CStr(message), args))
     End Sub
 
     'Debug:

@@ -152,12 +152,13 @@ Public Class KonfigUpdateManager
 
                 logger.Debug("Starte Konfig Update: {0}", toUpdate.konfigName)
                 'Starte die aktuelle Konfig-Exe Datei zum Update
-                Dim configUpdate As Process = New System.Diagnostics.Process()
+                Using configUpdate As Process = New System.Diagnostics.Process()
 
-                configUpdate.StartInfo.FileName = toUpdate.path
-                configUpdate.StartInfo.Arguments = "/silent"
-                configUpdate.Start()
-                configUpdate.WaitForExit()
+                    configUpdate.StartInfo.FileName = toUpdate.path
+                    configUpdate.StartInfo.Arguments = "/silent"
+                    configUpdate.Start()
+                    configUpdate.WaitForExit()
+                End Using
 
                 logger.StoppUhrStoppen("InstallKonfigWennNeuer")
 

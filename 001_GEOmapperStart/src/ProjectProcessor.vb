@@ -255,11 +255,15 @@ Public Class ProjectProcessor
 
         Call ImNetzSperren()
 
-        Await ProjektBearbeitenAsync(args)
-        Call Speichern()
-        Call ClearRMCache()
-        Call Entsperren()
-        Call ClearWorkFolder()
+        ' Also when GEOmapper could not be started: the project is saved back and unlocked.
+        Try
+            Await ProjektBearbeitenAsync(args)
+        Finally
+            Call Speichern()
+            Call ClearRMCache()
+            Call Entsperren()
+            Call ClearWorkFolder()
+        End Try
 
     End Function
 

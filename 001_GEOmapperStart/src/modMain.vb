@@ -69,9 +69,11 @@ Module modMain
     Dim ressourcename As String = args.Name.Substring(0, args.Name.IndexOf(","c)) + ".dll"
     Dim assemblyNames As String() = executingAssembly.GetManifestResourceNames()
 
-    Dim resName As String = assemblyNames.First(Function(s As String) As Boolean
-                                                  Return s.EndsWith(ressourcename)
-                                                End Function)
+    Dim resName As String = assemblyNames.FirstOrDefault(Function(s As String) As Boolean
+                                                           Return s.EndsWith(ressourcename)
+                                                         End Function)
+    ' Not embedded: Nothing lets the runtime go on with its own search.
+    If resName Is Nothing Then Return Nothing
     ' Load assembly from resource in memeory stream
     Using stream As Stream = executingAssembly.GetManifestResourceStream(resName)
       Dim assemblyRawBytes As Byte() = New Byte(stream.Length - 1) {}

@@ -59,8 +59,8 @@ namespace IXRITRA.GEOmapperStart
         /// </summary>
         public static void RegSet<T>(string Pfad, string Feldname, T Value)
         {
-            RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad);
-            myKey.SetValue(Feldname, Value);
+            using (RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad))
+                myKey.SetValue(Feldname, Value);
         }
 
 
@@ -72,10 +72,10 @@ namespace IXRITRA.GEOmapperStart
         {
             // CreateSubKey opens the key, creating it if it is missing, so a first read finds an
             // empty key and returns Default instead of failing.
-            RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad);
-            // The cast must match the stored type. An enum comes back as the boxed int written by
-            // SetStartProgramm, and a missing value yields Default unchanged.
-            return (T)myKey.GetValue(Feldname, Default);
+            using (RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad))
+                // The cast must match the stored type. An enum comes back as the boxed int written by
+                // SetStartProgramm, and a missing value yields Default unchanged.
+                return (T)myKey.GetValue(Feldname, Default);
         }
 
         /// <summary>
@@ -85,10 +85,10 @@ namespace IXRITRA.GEOmapperStart
         {
             try
             {
-                RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad);
-                // This removes a single value, not the key. DeleteValue throws when the value does
-                // not exist, and that is swallowed below.
-                myKey.DeleteValue(Key);
+                using (RegistryKey myKey = Registry.CurrentUser.CreateSubKey(Pfad))
+                    // This removes a single value, not the key. DeleteValue throws when the value does
+                    // not exist, and that is swallowed below.
+                    myKey.DeleteValue(Key);
             }
             catch (Exception)
             {

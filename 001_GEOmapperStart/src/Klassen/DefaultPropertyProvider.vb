@@ -54,7 +54,7 @@ Namespace Klassen
         ''' <summary>
         ''' der Fundort der GEOmapper Start.exe Datei
         ''' </summary>
-        Public ReadOnly Property RootDir As String = IO.Directory.GetCurrentDirectory Implements IPropertyProvider.RootDir
+        Public ReadOnly Property RootDir As String = IO.Path.GetDirectoryName(Reflection.Assembly.GetExecutingAssembly.Location) Implements IPropertyProvider.RootDir
 
         ''' <summary>
         ''' beinhaltet die Unterverzeichnisse aller Konfigurationen
@@ -90,8 +90,8 @@ Namespace Klassen
         ''' </summary>
         Public ReadOnly Property KonfigOrdner As String Implements IPropertyProvider.KonfigOrdner
             Get
-                ' Built from RootDir, which is the process working directory captured at
-                ' construction. It is not derived from the location of self.
+                ' Built from RootDir, the folder of GEOmapper Start.exe, whatever the working
+                ' directory is.
                 Return IO.Path.Combine(RootDir, "GEOmapper Konfig")
             End Get
         End Property

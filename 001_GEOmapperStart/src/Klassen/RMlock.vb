@@ -8,9 +8,9 @@ Namespace Klassen
         Public Sub New(GeoDB3Path As String, logger As ILogger)
             Me.logger = logger
             _DB3 = GeoDB3Path
-            ' Replaces the database extension, for example "project.db3" becomes "project.lock". A
-            ' path without an extension gets ".lock" appended.
-            _lockDatei = System.IO.Path.ChangeExtension(GeoDB3Path, ".lock")
+            ' Replaces the database extension, for example "project.geodb3" becomes
+            ' "project.rmLOCK". A path without an extension gets ".rmLOCK" appended.
+            _lockDatei = System.IO.Path.ChangeExtension(GeoDB3Path, ".rmLOCK")
         End Sub
 
         Private logger As ILogger

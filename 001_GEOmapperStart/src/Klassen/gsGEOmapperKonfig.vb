@@ -64,9 +64,9 @@ Namespace Klassen
             'Ver_GEOmapper_v6.0.9057_md
             Dim konfigName() As String = konfig.konfigName.Split("_"c)
             ' The file name must contain at least two underscores, or this indexing throws
-            ' IndexOutOfRangeException.
+            ' IndexOutOfRangeException. The type is the last part ("md").
             konfig.konfigurationRemote.konfigurationName = konfigName(1)
-            konfig.konfigurationRemote.typ = konfigName(2)
+            konfig.konfigurationRemote.typ = konfigName(konfigName.Length - 1)
             ' The version comes from the file's ProductVersion, not from its name. An empty or
             ' non-numeric value throws here.
             konfig.konfigurationRemote.version = New Version(FileVersionInfo.GetVersionInfo(konfigExePath).ProductVersion.Trim)

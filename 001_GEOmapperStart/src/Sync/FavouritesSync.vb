@@ -70,7 +70,7 @@ Namespace Sync
 
                 ' The online target is read from the current group at call time, so a group change
                 ' applies to the next call.
-                Await SyncFavouritesAsync(FavouritesSyncManager.CurrentGroup.OnlineTarget, LocalFavouritesFile)
+                Await SyncFavouritesAsync(FavouritesSyncManager.CurrentGroup?.OnlineTarget, LocalFavouritesFile)
             Finally
                 logger.TraceStop("DownlaodFavouritesAsync")
             End Try
@@ -81,7 +81,7 @@ Namespace Sync
                 logger.TraceStart("UploadFavouritesAsync")
 
                 ' Same two paths as the download, with source and target swapped.
-                Await SyncFavouritesAsync(LocalFavouritesFile, FavouritesSyncManager.CurrentGroup.OnlineTarget)
+                Await SyncFavouritesAsync(LocalFavouritesFile, FavouritesSyncManager.CurrentGroup?.OnlineTarget)
             Finally
                 logger.TraceStop("UploadFavouritesAsync")
             End Try

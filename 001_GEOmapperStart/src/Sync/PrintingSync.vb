@@ -76,7 +76,7 @@ Namespace Sync
                 Dim configIniFile = Path.Combine(cls.OnlineRootPrintingDir, PrintingINIFilename)
                 cls._PrintingSyncManager = Await SyncDirectory.InitAsync(properties, logger, cls.OnlineRootPrintingDir, configIniFile, "")
 
-                Funktionen.CheckDefaults.UpdatePrintingSync_2023_09_14(cls.PrintingSyncManager.CurrentGroup.OnlineTarget)
+                Funktionen.CheckDefaults.UpdatePrintingSync_2023_09_14(cls.PrintingSyncManager.CurrentGroup?.OnlineTarget)
 
                 Return cls
             Finally
@@ -105,7 +105,7 @@ Namespace Sync
 
                 ' Download: the current group's online target is the source, the local folder the
                 ' target.
-                Await SyncPrintingAsync(PrintingSyncManager.CurrentGroup.OnlineTarget, LocalPrintingDir)
+                Await SyncPrintingAsync(PrintingSyncManager.CurrentGroup?.OnlineTarget, LocalPrintingDir)
             Finally
                 logger.TraceStop("DownlaodPrintingAsync")
             End Try
@@ -116,7 +116,7 @@ Namespace Sync
                 logger.TraceStart("UploadPrintingAsync")
 
                 ' Upload reverses the direction of the download.
-                Await SyncPrintingAsync(LocalPrintingDir, PrintingSyncManager.CurrentGroup.OnlineTarget)
+                Await SyncPrintingAsync(LocalPrintingDir, PrintingSyncManager.CurrentGroup?.OnlineTarget)
             Finally
                 logger.TraceStop("UploadPrintingAsync")
             End Try

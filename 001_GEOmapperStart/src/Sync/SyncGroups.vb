@@ -65,10 +65,14 @@ Namespace Sync
                 logger.TraceStart("addGroupToGroups")
                 If Group IsNot Nothing Then
                     If Group.IsFreeGroup Then
+                        ' A repeated free section merges its users into the first one.
                         If FreeGroup Is Nothing Then
-                            _FreeGroup = New SyncGroup(OnlineRootDir, FREE, "")
+                            _FreeGroup = Group
+                        Else
+                            For Each entry In Group.Users
+                                If Not FreeGroup.Users.Contains(entry) Then FreeGroup.AddUser(entry)
+                            Next
                         End If
-                        _FreeGroup = Group
                     Else
                         If Groups Is Nothing Then
                             _Groups = New Dictionary(Of String, SyncGroup)
@@ -223,7 +227,7 @@ Namespace Sync
                     File.Create(INI).Close()
                 End If
                 ' This waits at most 4 × 500 ms = 2 s. If the file is still in use, nothing is
-                ' written.
+                ' written and syncing is disabled, so the reload stops.
                 While Funktionen.FileSystem.IstDateiInBenutzung(INI) AndAlso counter <> 4
                     Await Task.Delay(500)
                     counter += 1
@@ -250,6 +254,8 @@ Namespace Sync
                         End If
 
                     End Using
+                Else
+                    _isEnabled = False
                 End If
 
             Catch uae As UnauthorizedAccessException

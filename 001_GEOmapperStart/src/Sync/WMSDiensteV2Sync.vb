@@ -69,7 +69,7 @@ Namespace Sync
                 logger.TraceStart("DownlaodWMSDiensteV2Async")
                 ' The current group's online file is the source and the local file the target;
                 ' upload swaps them.
-                Await SyncFavouritesAsync(WMSDiensteV2SyncManager.CurrentGroup.OnlineTarget, LocalWMSDiensteV2File)
+                Await SyncFavouritesAsync(WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget, LocalWMSDiensteV2File)
             Finally
                 logger.TraceStop("DownlaodWMSDiensteV2Async")
             End Try
@@ -78,7 +78,7 @@ Namespace Sync
         Public Async Function UploadWMSDiensteV2Async() As Task
             Try
                 logger.TraceStart("UploadWMSDiensteV2Async")
-                Await SyncFavouritesAsync(LocalWMSDiensteV2File, WMSDiensteV2SyncManager.CurrentGroup.OnlineTarget)
+                Await SyncFavouritesAsync(LocalWMSDiensteV2File, WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget)
             Finally
                 logger.TraceStop("UploadWMSDiensteV2Async")
             End Try
