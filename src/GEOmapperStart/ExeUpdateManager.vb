@@ -70,7 +70,7 @@ Public Class ExeUpdateManager
             '######### Ende
             '##################################################################################################
             logger.Debug("Update Schritt: #23")
-            Dim deleteUpdate = Funktionen.GetCommandLine.Contains("-DeleteUpdate")
+            Dim deleteUpdate = Funktionen.GetCommandLine.Contains(Konstanten.cmdDeleteUpdate)
             If Not deleteUpdate AndAlso UpdateIstAktueller Then
                 logger.Debug("Update Schritt: Hier sollten wir nicht sein. Irgendwo gab es probleme. | deleteUpdate: {0}; UpdateIstAktueller: {1}", deleteUpdate, UpdateIstAktueller)
                 GEOmapperStartEXEUpdateDurchführen(properties.UpdateFilePath)
@@ -151,7 +151,7 @@ Public Class ExeUpdateManager
         Funktionen.FileSystem.createUpdateNote(properties.LetztesEXEUpdatePath)
         Dim gs As Process = New Process
         gs.StartInfo.FileName = bestandsDatei
-        gs.StartInfo.Arguments = Funktionen.GetCommandLineBereinigt(Funktionen.GetCommandLine) & " -DeleteUpdate"
+        gs.StartInfo.Arguments = Funktionen.GetCommandLineBereinigt(Funktionen.GetCommandLine) & " " & Konstanten.cmdDeleteUpdate
         gs.Start()
         Me.restartMode = eRestartMode.Default
     End Sub
@@ -215,7 +215,7 @@ Public Class ExeUpdateManager
 
                     If Update Then
                         logger.Debug("Update Schritt: #07, #08, #13")
-                        GEOmapper_Start.Funktionen.AdminNeustartRoutine(properties, logger, "-KeinDialog")
+                        GEOmapper_Start.Funktionen.AdminNeustartRoutine(properties, logger, Konstanten.cmdSilent)
 
                         Funktionen.DownloadFileTo(uri, properties.UpdateFilePath)
                         Continue For

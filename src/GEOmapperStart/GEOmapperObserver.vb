@@ -45,7 +45,7 @@ Public Class GEOmapperObserver
                 SyncTasks.Clear
             End If
 
-            logger.StoppUhrStoppen("Kompletter Start")
+            logger.StoppUhrStoppen(Konstanten.Stoppuhr_KompletterStart)
             logger.Debug(Environment.NewLine & ">>> GEOmapper gestartet")
 
             ' Process.Start runs on a pool thread, and its result or its exception comes back

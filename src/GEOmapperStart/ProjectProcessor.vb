@@ -85,13 +85,13 @@ Public Class ProjectProcessor
         ListFiles.Add(OriginalDB3)
 
         Try
-            Funktionen.FileSystem.erstelleVerknüpfung(System.IO.Path.Combine(LokalesVerzeichnis, "Original_Projektverzeichnis.lnk"), OriginalDB3Verzeichniss)
+            Funktionen.FileSystem.erstelleVerknüpfung(System.IO.Path.Combine(LokalesVerzeichnis, Konstanten.GEODB3VERKNÜPFUNG_NAME), OriginalDB3Verzeichniss)
 
             If (properties.LaunchApplication = Global.IXRITRA.GEOmapperStart.eStartProgramme.GEO8_MitGEORG) OrElse
-                (properties.LaunchApplication = 0) Then
+                (properties.LaunchApplication = Global.IXRITRA.GEOmapperStart.eStartProgramme.GEORG) Then
 
                 If Not String.IsNullOrWhiteSpace(properties.CurrentGEORGDokExPath) Then
-                    Funktionen.FileSystem.erstelleVerknüpfung(System.IO.Path.Combine(LokalesVerzeichnis, "GEORG_DokEx.lnk"), properties.CurrentGEORGDokExPath)
+                    Funktionen.FileSystem.erstelleVerknüpfung(System.IO.Path.Combine(LokalesVerzeichnis, Konstanten.GEORGDOKEXVERKNÜPFUNG_NAME), properties.CurrentGEORGDokExPath)
                 End If
 
             End If
@@ -169,10 +169,10 @@ Public Class ProjectProcessor
 
             If (System.IO.Path.GetExtension(fpLokalesProjektFile.ToLower()) = ".use") = True Then
                 logger.Debug("Überspringe USE-Datei: {0}", fpLokalesProjektFile)
-            ElseIf fpLokalesProjektFile.EndsWith("Original_Projektverzeichnis.lnk") Then
+            ElseIf fpLokalesProjektFile.EndsWith(Konstanten.GEODB3VERKNÜPFUNG_NAME) Then
                 logger.Debug("Überspringe geodb3verzeichnis-Verknüpfung: {0}", fpLokalesProjektFile)
 
-            ElseIf fpLokalesProjektFile.EndsWith("GEORG_DokEx.lnk") Then
+            ElseIf fpLokalesProjektFile.EndsWith(Konstanten.GEORGDOKEXVERKNÜPFUNG_NAME) Then
                 logger.Debug("Überspringe DokEx-Verknüpfung: {0}", fpLokalesProjektFile)
             Else
 
@@ -292,7 +292,7 @@ Public Class ProjectProcessor
                 Await System.Threading.Tasks.Task.Delay(1000)
             End While
             logger.Debug("GEOMapper geschlossen")
-            logger.StoppUhrStarten("PostGEOmapperStart")
+            logger.StoppUhrStarten(Konstanten.Stoppuhr_PostGEOmapperStart)
 
             logger.Debug("Stoppe Dateisystem Proxy")
             pxXML_Geo_zu_Lokal.Stop()

@@ -151,7 +151,7 @@ Namespace Klassen
                 ' Only the path is composed here; UpdateVersion is what fails if Update.exe is
                 ' absent.
                 If _UpdateFilePath Is Nothing Then
-                    _UpdateFilePath = IO.Path.Combine(RootDir, "Update.exe")
+                    _UpdateFilePath = IO.Path.Combine(RootDir, Konstanten.DateinameFürUpdate)
                 End If
                 Return _UpdateFilePath
             End Get
@@ -163,7 +163,7 @@ Namespace Klassen
                 ' Computed once. It is True when this process's own file is named Update.exe, in
                 ' any letter case, because both sides are lowered before comparing.
                 If _IsUpdateMode Is Nothing Then
-                    _IsUpdateMode = IO.Path.GetFileName(Me.self).ToLower = "Update.exe".ToLower
+                    _IsUpdateMode = IO.Path.GetFileName(Me.self).ToLower = Konstanten.DateinameFürUpdate.ToLower
                 End If
                 Return _IsUpdateMode.Value
             End Get
@@ -185,7 +185,7 @@ Namespace Klassen
                     ' The command line is evaluated only once per instance. Later reads return the
                     ' cached result.
                     If _IsSilentMode Is Nothing Then
-                        _IsSilentMode = Funktionen.GetCommandLine.Contains("-KeinDialog")
+                        _IsSilentMode = Funktionen.GetCommandLine.Contains(Konstanten.cmdSilent)
                     End If
                     logger.Debug("Kein Dialog: {0}", _IsSilentMode)
 

@@ -57,7 +57,7 @@ Namespace Sync
 
                 ' When syncing is disabled nothing is passed on and no error is raised.
                 If FavouritesSyncManager.isEnabled Then
-                    Await FavouritesSyncManager.SyncAsync(source, target, BackupParentDir, 30)
+                    Await FavouritesSyncManager.SyncAsync(source, target, BackupParentDir, Konstanten.backupRetentionDays)
                 End If
             Finally
                 logger.TraceStop("SyncFavouritesAsync")

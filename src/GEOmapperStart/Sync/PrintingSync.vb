@@ -93,7 +93,7 @@ Namespace Sync
                 ' Cleanup runs before every sync, in either direction.
                 DruckvorlagenCleanup()
 
-                Await PrintingSyncManager.SyncAsync(source, target, BackupParentDir, 30)
+                Await PrintingSyncManager.SyncAsync(source, target, BackupParentDir, Konstanten.backupRetentionDays)
             Finally
                 logger.TraceStop("SyncPrintingAsync")
             End Try

@@ -57,7 +57,7 @@ Namespace Sync
             Try
                 logger.TraceStart("SyncFavouritesAsync")
                 If WMSDiensteV2SyncManager.isEnabled Then
-                    Await WMSDiensteV2SyncManager.SyncAsync(source, target, BackupParentDir, 30)
+                    Await WMSDiensteV2SyncManager.SyncAsync(source, target, BackupParentDir, Konstanten.backupRetentionDays)
                 End If
             Finally
                 logger.TraceStop("SyncFavouritesAsync")
