@@ -13,7 +13,7 @@ Public Class SyncTests
 
         Dim sync = Await FavouritesSync.InitAsync(p, Logger)
         Assert.False(sync.FavouritesSyncManager.HadNoGroupOnInit)
-        Await sync.DownlaodFavouritesAsync()
+        Await sync.DownloadFavouritesAsync()
         Assert.Equal("<gruppe/>", File.ReadAllText(sync.LocalFavouritesFile))
 
         Dim alteSicherung = Directory.CreateDirectory(Path.Combine(sync.BackupParentDir, Now.AddDays(-31).ToString("yyyy-MM-dd_HH-mm-ss"))).FullName
@@ -68,7 +68,7 @@ Public Class SyncTests
 
         Dim sync = Await PrintingSync.InitAsync(p, Logger)
         Assert.False(File.Exists(Path.Combine(gruppe, "AT - Kataster.PrintLayout")))
-        Await sync.DownlaodPrintingAsync()
+        Await sync.DownloadPrintingAsync()
 
         Assert.Equal("lageplan", File.ReadAllText(Path.Combine(sync.LocalPrintingDir, "Lageplan.PrintLayout")))
         Assert.Equal("hoch", File.ReadAllText(Path.Combine(sync.LocalPrintingDir, "A4", "Hoch.PrintLayout")))

@@ -112,7 +112,7 @@ Public Class GEOmapperObserver
                     FavouritesSync_Instanz = Await Sync.FavouritesSync.InitAsync(properties, logger)
                 End If
                 If Not FavouritesSync_Instanz.FavouritesSyncManager.HadNoGroupOnInit Then
-                    Await FavouritesSync_Instanz.DownlaodFavouritesAsync()
+                    Await FavouritesSync_Instanz.DownloadFavouritesAsync()
                 End If
             End If
         Finally
@@ -128,7 +128,7 @@ Public Class GEOmapperObserver
                     PrintingSync_Instanz = Await Sync.PrintingSync.InitAsync(properties, logger)
                 End If
                 If Not PrintingSync_Instanz.PrintingSyncManager.HadNoGroupOnInit Then
-                    Await PrintingSync_Instanz.DownlaodPrintingAsync()
+                    Await PrintingSync_Instanz.DownloadPrintingAsync()
                 End If
             End If
         Finally
@@ -143,7 +143,7 @@ Public Class GEOmapperObserver
                 WMSDiensteV2Sync_Instanz = Await Sync.WMSDiensteV2Sync.InitAsync(properties, logger)
             End If
             If Not WMSDiensteV2Sync_Instanz.WMSDiensteV2SyncManager.HadNoGroupOnInit Then
-                Await WMSDiensteV2Sync_Instanz.DownlaodWMSDiensteV2Async()
+                Await WMSDiensteV2Sync_Instanz.DownloadWMSDiensteV2Async()
             End If
         End If
         logger.TraceStop("WMSDiensteV2LokalKopieren")

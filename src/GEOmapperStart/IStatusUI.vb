@@ -5,7 +5,7 @@ Public Interface IStatusUI
     Sub PushStatus(status As String)
     Sub Close()
 
-    Function ShowMessagebox(themplate As MessageBoxContent) As MessageBoxResult
+    Function ShowMessagebox(template As MessageBoxContent) As MessageBoxResult
 End Interface
 
 Public Structure MessageBoxContent

@@ -101,14 +101,14 @@ Public Class KonfigUpdateManager
         Try
             logger.TraceStart("DownloadAll")
 
-            For Each configToUpdte In configsForUpdate
-                Dim filename = configToUpdte
+            For Each configToUpdate In configsForUpdate
+                Dim filename = configToUpdate
                 Dim localKonfigWritePath = Path.Combine(properties.KonfigOrdner, filename)
 
-                Dim downlaodFrom As New Uri($"{_WebServiceProvider.Protokoll}{_WebServiceProvider.Host}{_WebServiceProvider.KonfigExenPfad}/" & filename)
+                Dim downloadFrom As New Uri($"{_WebServiceProvider.Protokoll}{_WebServiceProvider.Host}{_WebServiceProvider.KonfigExenPfad}/" & filename)
 
                 If File.Exists(localKonfigWritePath) Then File.Delete(localKonfigWritePath)
-                DownloadFileTo(downlaodFrom, localKonfigWritePath)
+                DownloadFileTo(downloadFrom, localKonfigWritePath)
             Next
 
         Finally
@@ -166,8 +166,8 @@ Public Class KonfigUpdateManager
                 If Not (toUpdate.konfigurationLokal.localPath Is Nothing) Then File.Delete(toUpdate.konfigurationLokal.localPath)
 
                 'Schreibe die neue VersionsDatei
-                Dim updatedVersionData_LZSA As String = $"{toUpdate.konfigName} {toUpdate.GetType()} , Version: {toUpdate.konfigurationRemote.version}"
-                File.WriteAllText(toUpdate.konfigurationRemote.localPath, updatedVersionData_LZSA)
+                Dim updatedVersionData As String = $"{toUpdate.konfigName} {toUpdate.GetType()} , Version: {toUpdate.konfigurationRemote.version}"
+                File.WriteAllText(toUpdate.konfigurationRemote.localPath, updatedVersionData)
             Next
         Catch ex As UnauthorizedAccessException
             UI.ShowAccessErrorKonfigurationenInstallieren(properties)

@@ -47,7 +47,7 @@ Public Class frmWpfProzessStatus
         Dispatcher.Invoke(Sub() Hide())
     End Sub
 
-    Public Function ShowMessagebox(themplate As MessageBoxContent) As MessageBoxResult Implements IStatusUI.ShowMessagebox
-        Return Dispatcher.Invoke(Function() System.Windows.MessageBox.Show(Me, themplate.Message, themplate.Title, themplate.Buttons, themplate.Image))
+    Public Function ShowMessagebox(template As MessageBoxContent) As MessageBoxResult Implements IStatusUI.ShowMessagebox
+        Return Dispatcher.Invoke(Function() System.Windows.MessageBox.Show(Me, template.Message, template.Title, template.Buttons, template.Image))
     End Function
 End Class

@@ -64,15 +64,15 @@ Namespace Sync
             End Try
         End Function
 
-        Public Async Function DownlaodFavouritesAsync() As Task
+        Public Async Function DownloadFavouritesAsync() As Task
             Try
-                logger.TraceStart("DownlaodFavouritesAsync")
+                logger.TraceStart("DownloadFavouritesAsync")
 
                 ' The online target is read from the current group at call time, so a group change
                 ' applies to the next call.
                 Await SyncFavouritesAsync(FavouritesSyncManager.CurrentGroup?.OnlineTarget, LocalFavouritesFile)
             Finally
-                logger.TraceStop("DownlaodFavouritesAsync")
+                logger.TraceStop("DownloadFavouritesAsync")
             End Try
         End Function
 

@@ -99,15 +99,15 @@ Namespace Sync
             End Try
         End Function
 
-        Public Async Function DownlaodPrintingAsync() As Task
+        Public Async Function DownloadPrintingAsync() As Task
             Try
-                logger.TraceStart("DownlaodPrintingAsync")
+                logger.TraceStart("DownloadPrintingAsync")
 
                 ' Download: the current group's online target is the source, the local folder the
                 ' target.
                 Await SyncPrintingAsync(PrintingSyncManager.CurrentGroup?.OnlineTarget, LocalPrintingDir)
             Finally
-                logger.TraceStop("DownlaodPrintingAsync")
+                logger.TraceStop("DownloadPrintingAsync")
             End Try
         End Function
 

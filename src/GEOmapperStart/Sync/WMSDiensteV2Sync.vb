@@ -53,32 +53,32 @@ Namespace Sync
         ''' This is public, so callers may pass any source and target; nothing happens when syncing
         ''' is disabled.
         ''' </summary>
-        Public Async Function SyncFavouritesAsync(source As String, target As String) As Task
+        Public Async Function SyncWMSDiensteV2Async(source As String, target As String) As Task
             Try
-                logger.TraceStart("SyncFavouritesAsync")
+                logger.TraceStart("SyncWMSDiensteV2Async")
                 If WMSDiensteV2SyncManager.isEnabled Then
                     Await WMSDiensteV2SyncManager.SyncAsync(source, target, BackupParentDir, Konstanten.backupRetentionDays)
                 End If
             Finally
-                logger.TraceStop("SyncFavouritesAsync")
+                logger.TraceStop("SyncWMSDiensteV2Async")
             End Try
         End Function
 
-        Public Async Function DownlaodWMSDiensteV2Async() As Task
+        Public Async Function DownloadWMSDiensteV2Async() As Task
             Try
-                logger.TraceStart("DownlaodWMSDiensteV2Async")
+                logger.TraceStart("DownloadWMSDiensteV2Async")
                 ' The current group's online file is the source and the local file the target;
                 ' upload swaps them.
-                Await SyncFavouritesAsync(WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget, LocalWMSDiensteV2File)
+                Await SyncWMSDiensteV2Async(WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget, LocalWMSDiensteV2File)
             Finally
-                logger.TraceStop("DownlaodWMSDiensteV2Async")
+                logger.TraceStop("DownloadWMSDiensteV2Async")
             End Try
         End Function
 
         Public Async Function UploadWMSDiensteV2Async() As Task
             Try
                 logger.TraceStart("UploadWMSDiensteV2Async")
-                Await SyncFavouritesAsync(LocalWMSDiensteV2File, WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget)
+                Await SyncWMSDiensteV2Async(LocalWMSDiensteV2File, WMSDiensteV2SyncManager.CurrentGroup?.OnlineTarget)
             Finally
                 logger.TraceStop("UploadWMSDiensteV2Async")
             End Try
