@@ -13,7 +13,7 @@ Public Class ExeUpdateManager
     Private Property properties As IPropertyProvider
     Private Property logger As ILogger
 
-    Sub New(webServiceProvider As IWebServiceProvider, properties As GEOmapper_Start.IPropertyProvider, logger As GEOmapper_Start.ILogger)
+    Sub New(webServiceProvider As IWebServiceProvider, properties As IPropertyProvider, logger As ILogger)
         Me.WebServiceProvider = webServiceProvider
         Me.properties = properties
         Me.logger = logger
@@ -215,7 +215,7 @@ Public Class ExeUpdateManager
 
                     If Update Then
                         logger.Debug("Update Schritt: #07, #08, #13")
-                        GEOmapper_Start.Funktionen.AdminNeustartRoutine(properties, logger, Konstanten.cmdSilent)
+                        Funktionen.AdminNeustartRoutine(properties, logger, Konstanten.cmdSilent)
 
                         Funktionen.DownloadFileTo(uri, properties.UpdateFilePath)
                         Continue For

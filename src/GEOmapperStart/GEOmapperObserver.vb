@@ -28,7 +28,7 @@ Public Class GEOmapperObserver
         logger.TraceStop(".ctor")
     End Sub
 
-    Public Async Function Start() As Task(Of Boolean)
+    Public Shadows Async Function Start() As Task(Of Boolean)
         Try
             logger.TraceStart("Start")
             Dim tcs As New TaskCompletionSource(Of Boolean)
@@ -53,8 +53,7 @@ Public Class GEOmapperObserver
             Task.Run(
                 Sub()
                     Try
-                        Dim erfolgreich As Boolean = False
-                        erfolgreich = DirectCast(Me, Process).Start()
+                        Dim erfolgreich As Boolean = MyBase.Start()
                         logger.Debug("Start erfolgreich: {0}", erfolgreich)
                         properties.GEOmapperWurdeGestartet = erfolgreich
                         tcs.SetResult(erfolgreich)

@@ -16,7 +16,7 @@ Public Class DefaultLogger
         End If
 
         Log.Logger = New Serilog.LoggerConfiguration() _
-            .WriteTo.Async(Sub(c) c.File(New Serilog.Formatting.Compact.CompactJsonFormatter(), IO.Path.Combine(logDirectoryPath, "Protokoll.json"), Serilog.Events.LogEventLevel.Verbose, 1073741824, Nothing, False, True, Nothing, RollingInterval.Infinite, False, 90)) _
+            .WriteTo.Async(Sub(c) c.File(New Serilog.Formatting.Compact.CompactJsonFormatter(), IO.Path.Combine(logDirectoryPath, "Protokoll.json"), shared:=True, retainedFileCountLimit:=90)) _
             .MinimumLevel.Verbose() _
             .Enrich.WithProperty("ProcessId", Process.GetCurrentProcess().Id.ToString()) _
             .CreateLogger()

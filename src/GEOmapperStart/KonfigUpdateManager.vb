@@ -1,6 +1,5 @@
 Imports System.IO
 Imports GEOmapper_Start.IXRITRA.Dateisystem
-Imports GEOmapper_Start.IXRITRA.User_Interface
 Imports GEOmapper_Start.Klassen
 Imports Serilog
 
@@ -28,9 +27,7 @@ Public Class KonfigUpdateManager
         Try
             logger.TraceStart("UpdateNetworkConfigs")
 
-            Dim getUpdateConfigsFromFile As Boolean = False
-
-            getUpdateConfigsFromFile = File.Exists(makeUpdateFile)
+            Dim getUpdateConfigsFromFile As Boolean = File.Exists(makeUpdateFile)
             Dim configsForUpdate As New List(Of String)
 
             If getUpdateConfigsFromFile Then
@@ -59,7 +56,7 @@ Public Class KonfigUpdateManager
                     For Each cPath In KonfigExeVersions
                         Dim cName = Path.GetFileName(cPath)
                         If hb.FileName = cName Then
-                            If IstHbVersionAktueller(hb, Version.Parse(FileVersionInfo.GetVersionInfo(cPath).ProductVersion.ToString())) Then
+                            If IstHbVersionAktueller(hb, Version.Parse(FileVersionInfo.GetVersionInfo(cPath).ProductVersion)) Then
                                 configsForUpdate.Add(cName)
                             End If
                         End If
@@ -101,8 +98,7 @@ Public Class KonfigUpdateManager
         Try
             logger.TraceStart("DownloadAll")
 
-            For Each configToUpdate In configsForUpdate
-                Dim filename = configToUpdate
+            For Each filename In configsForUpdate
                 Dim localKonfigWritePath = Path.Combine(properties.KonfigOrdner, filename)
 
                 Dim downloadFrom As New Uri($"{_WebServiceProvider.Protokoll}{_WebServiceProvider.Host}{_WebServiceProvider.KonfigExenPfad}/" & filename)
@@ -134,17 +130,13 @@ Public Class KonfigUpdateManager
 
     Public Sub InstallKonfigWennNeuer()
 
-        Dim toUpdate As gsGEOmapperKonfig
-
         Try
 
             logger.TraceStart("InstallKonfigWennNeuer")
 
             If Not (properties.IstVerteiler) Then Exit Sub
 
-            For Each update In UpdateCheck.KonfigsThatNeedUpdates(properties)
-
-                toUpdate = update
+            For Each toUpdate In UpdateCheck.KonfigsThatNeedUpdates(properties)
 
                 AdminNeustartRoutine(properties, logger, "")
                 properties.StatusAnzeige.PushStatus("Aktualisierung der lokalen Konfigurationen")

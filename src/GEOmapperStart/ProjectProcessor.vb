@@ -1,6 +1,5 @@
 Imports System.IO
 Imports GEOmapper_Start.IXRITRA.Dateisystem
-Imports GEOmapper_Start.IXRITRA.User_Interface
 Imports GEOmapper_Start.Klassen
 Imports Serilog
 
@@ -272,7 +271,6 @@ Public Class ProjectProcessor
         logger.Debug("Öffne ProjectProcessor geschreibgeschützt: {0}", OriginalDB3)
         Using netzwerkSperre As New FileStream(OriginalDB3, FileMode.OpenOrCreate)
 
-            Dim scrListen = New List(Of DateisystemProxy)()
             Dim pxXML_Geo_zu_Lokal = New DateisystemProxy(OriginalDB3Verzeichniss, LokalesVerzeichnis, "*.xml")
             Dim pxXML_Lokal_zu_Geo = New DateisystemProxy(LokalesVerzeichnis, OriginalDB3Verzeichniss, "*.xml")
 

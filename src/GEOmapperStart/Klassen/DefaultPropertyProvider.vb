@@ -441,11 +441,9 @@ Namespace Klassen
                 Dim ret As Boolean = False
                 Try
                     logger.TraceStart("IsAdmin")
-                    Dim id As WindowsIdentity
-                    id = WindowsIdentity.GetCurrent
                     ' Under UAC, an administrator running without elevation has a filtered token,
                     ' so this returns False until the process is elevated.
-                    ret = New WindowsPrincipal(id).IsInRole(WindowsBuiltInRole.Administrator)
+                    ret = New WindowsPrincipal(WindowsIdentity.GetCurrent).IsInRole(WindowsBuiltInRole.Administrator)
                     Return ret
                 Finally
                     logger.Debug("istAdmin {0}", ret)
@@ -464,7 +462,7 @@ Namespace Klassen
                 ' Reads the exe at GEOmapperStartExePfad on every call, which need not be the
                 ' running file (self). Version.Parse needs 2 to 4 numeric parts: "6.0" parses,
                 ' while "6" or "6.0-beta" throws.
-                Return Version.Parse(FileVersionInfo.GetVersionInfo(Me.GEOmapperStartExePfad).ProductVersion.ToString)
+                Return Version.Parse(FileVersionInfo.GetVersionInfo(Me.GEOmapperStartExePfad).ProductVersion)
             End Get
         End Property
 

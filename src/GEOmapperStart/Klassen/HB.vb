@@ -1,5 +1,3 @@
-Imports GEOmapper_Start.KLassen
-
 Namespace Klassen
 
     ''' <summary>

@@ -1,6 +1,3 @@
-Imports GEOmapper_Start.Structs
-Imports GEOmapper_Start.KLassen
-
 Namespace Klassen
 
     ''' <summary>

@@ -1,5 +1,4 @@
 Imports GEOmapper_Start.Structs
-Imports GEOmapper_Start.KLassen
 
 Namespace Klassen
 
