@@ -96,7 +96,7 @@ Public Class ProjectProcessor
             End If
 
         Catch ex As Exception
-            logger.Error(ex, "Abgelehnt beim erstellen der ProjectProcessor- und DokExverknüpfungen.")
+            logger.Error(ex, "Abgelehnt beim erstellen der Projekt- und DokExverknüpfungen.")
         End Try
 
         For Each q In ListFiles
@@ -268,7 +268,7 @@ Public Class ProjectProcessor
 
     Private Async Function ProjektBearbeitenAsync(args As String) As Task
 
-        logger.Debug("Öffne ProjectProcessor geschreibgeschützt: {0}", OriginalDB3)
+        logger.Debug("Öffne Projekt geschreibgeschützt: {0}", OriginalDB3)
         Using netzwerkSperre As New FileStream(OriginalDB3, FileMode.OpenOrCreate)
 
             Dim pxXML_Geo_zu_Lokal = New DateisystemProxy(OriginalDB3Verzeichniss, LokalesVerzeichnis, "*.xml")

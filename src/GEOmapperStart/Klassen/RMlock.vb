@@ -34,7 +34,7 @@ Namespace Klassen
         Public Function IsLocked() As Boolean
             Dim ret As Boolean = System.IO.File.Exists(_lockDatei)
             If ret Then
-                logger.Information(".rmLOCK-Datei gefunden, ProjectProcessor ist bereits geöffnet")
+                logger.Information(".rmLOCK-Datei gefunden, Projekt ist bereits geöffnet")
             End If
             Return ret
         End Function
